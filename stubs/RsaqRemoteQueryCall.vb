@@ -47,10 +47,7 @@ Public Class RsaqRemoteQueryCall
         ' A field's output length is its longest value.
         Dim widths As Integer() = names.Select(Function(name, i) records.Select(Function(record) record(i).Length).DefaultIfEmpty(0).Max()).ToArray()
         For i As Integer = 0 To names.Length - 1
-            Dim desc(DescFields.Length - 1) As String
-            For j As Integer = 0 To desc.Length - 1
-                desc(j) = ""
-            Next
+            Dim desc As String() = Enumerable.Repeat("", DescFields.Length).ToArray()
             desc(1) = (i + 1).ToString()   ' FPOS
             desc(5) = "C"                  ' FTYP
             desc(6) = widths(i).ToString() ' FLEN
