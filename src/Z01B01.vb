@@ -22,7 +22,7 @@ Module Z01B01
     Private bulHeadText As New StringBuilder() 'フィールド定義ファイルにかくテキストを追記していく
     Private _ex As Exception = Nothing 'アプリケーションの戻り値
     Private _message As New StringBuilder() 'メッセージ
-    Private strNow As String = Format(Now, "yyyy/MM/dd hh:mm:ss") 'ログに刻む現在時刻
+    Private strNow As String = Format(Now, "yyyy/MM/dd HH:mm:ss") 'ログに刻む現在時刻
     Sub Main(args As String())
         Dim sw As Stopwatch
         sw = Stopwatch.StartNew() '処理速度を計測
@@ -95,8 +95,8 @@ Module Z01B01
                 End Select
             Next index
 
-            bulLogText.AppendLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** START ***** " & Format(Now, "yyyy/MM/dd hh:mm:ss"))
-            Console.Out.WriteLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** START ***** " & Format(Now, "yyyy/MM/dd hh:mm:ss"))
+            bulLogText.AppendLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** START ***** " & Format(Now, "yyyy/MM/dd HH:mm:ss"))
+            Console.Out.WriteLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** START ***** " & Format(Now, "yyyy/MM/dd HH:mm:ss"))
 
             ' Earlier outputs are renamed before anything new is written. In the other order the
             ' files from this run would be renamed.
@@ -105,20 +105,21 @@ Module Z01B01
             ' RfcDestinationManager.GetDestination.
             TextWrite(dicRFC("config").ToString())
 
-            bulLogText.AppendLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** END   ***** " & Format(Now, "yyyy/MM/dd hh:mm:ss"))
-            Console.Out.WriteLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** END   ***** " & Format(Now, "yyyy/MM/dd hh:mm:ss"))
-            ' The log file is written only on this success path. When an exception reaches the
-            ' Catch blocks, the buffered log text is not saved and messages appear only on the
-            ' console.
+            bulLogText.AppendLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** END   ***** " & Format(Now, "yyyy/MM/dd HH:mm:ss"))
+            Console.Out.WriteLine(My.Application.Info.AssemblyName & "<" & dicRFC("QUERY").ToString & "> ***** END   ***** " & Format(Now, "yyyy/MM/dd HH:mm:ss"))
+            ' When an exception reaches the Catch blocks after the START line, the buffered log
+            ' text, with the error lines, is saved there.
             TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".log", bulLogText.ToString)
 
         Catch FileNotFoundEx As FileNotFoundException
             Console.WriteLine(FileNotFoundEx.Message)
             _ex = FileNotFoundEx
+            If bulLogText.Length > 0 Then TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".log", bulLogText.ToString)
             Exit Sub
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             _ex = ex
+            If bulLogText.Length > 0 Then TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".log", bulLogText.ToString)
             Exit Sub
         Finally
             Console.WriteLine(String.Format("Z01B01:処理は {0} ミリ秒かかりました。(1秒=1000ミリ秒)", sw.ElapsedMilliseconds))
@@ -230,10 +231,8 @@ Module Z01B01
         regularExpression = regularPattem000
 
         myRegex = New Regex(regularExpression, RegexOptions.Singleline)
-        ' The replacement "\r\n$1\t" is inserted as literal characters. Neither VB strings nor
-        ' .NET substitutions treat a backslash as an escape, so callers must turn the
-        ' two-character sequences "\r\n" and "\t" into a real CRLF and tab afterwards.
-        outputText = myRegex.Replace(outputText, "\r\n$1\t")
+        ' The replacement inserts a real CRLF and tab, so a "\t" in the data stays as it is.
+        outputText = myRegex.Replace(outputText, vbCrLf & "$1" & vbTab)
 
         Const regularPattem00 As String = "^(\d{3}):"
         regularPattem = regularPattem00
@@ -241,7 +240,7 @@ Module Z01B01
         regularExpression = regularPattem00
 
         myRegexHead = New Regex(regularExpression, RegexOptions.Singleline)
-        outputText = myRegexHead.Replace(outputText, "$1\t")
+        outputText = myRegexHead.Replace(outputText, "$1" & vbTab)
 
         Return outputText
     End Function
@@ -266,7 +265,7 @@ Module Z01B01
         regularExpression = regularPattem000
 
         myRegex = New Regex(regularExpression, RegexOptions.Singleline)
-        outputText = myRegex.Replace(outputText, "\r\n$1\t")
+        outputText = myRegex.Replace(outputText, vbCrLf & "$1" & vbTab)
 
         Return outputText
     End Function
@@ -305,8 +304,7 @@ Module Z01B01
         txtLISTDESC = RegCopy(txtLISTDESC, "}]$")
         TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1.dat", txtLISTDESC)
 
-        ' The same literal "\t" and "\r\n" conversion is needed here as after RegReplace.
-        txtLISTDESC = Replace(Replace(RegReplaceFLD(txtLISTDESC), "\t", vbTab), "\r\n", vbCrLf)
+        txtLISTDESC = RegReplaceFLD(txtLISTDESC)
         TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2.dat", txtLISTDESC)
 
         Application.DoEvents()
@@ -441,7 +439,7 @@ Module Z01B01
 
         TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD.dat", bulHeadText.ToString)
 
-        txtLDATA = Replace(Replace(RegReplace(txtLDATA), "\t", vbTab), "\r\n", vbCrLf)
+        txtLDATA = RegReplace(txtLDATA)
         TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & "moto2.dat", txtLDATA)
 
         strArrayMaster = Split(txtLDATA, vbCrLf)
@@ -479,7 +477,7 @@ Module Z01B01
         Next i
         TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".dat", _outMessage.ToString)
         ' The OK marker is written only after the .dat write returned without error.
-        TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".OK", "OK:" & Format(Now, "yyyy/MM/dd hh:mm:ss"))
+        TextWrite(outFolder & "\" & dicRFC("QUERY").ToString & ".OK", "OK:" & Format(Now, "yyyy/MM/dd HH:mm:ss"))
     End Sub
 
     ' <summary>
@@ -515,7 +513,7 @@ Module Z01B01
         ' File.Move throw and takes the same overwrite path.
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & ".OK") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".OK", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yymmddhhmmss") & ".OK")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".OK", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yyMMddHHmmss") & ".OK")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & ".OKファイルのリネームに失敗しましたので、上書きします。")
@@ -524,7 +522,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & ".log") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".log", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yymmddhhmmss") & ".log")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".log", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yyMMddHHmmss") & ".log")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & ".logファイルのリネームに失敗しましたので、上書きします。")
@@ -533,7 +531,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & ".dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".dat", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & ".dat", outFolder & "\" & dicRFC("QUERY").ToString & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & ".datファイルのリネームに失敗しましたので、上書きします。")
@@ -542,7 +540,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD.datファイルのリネームに失敗しましたので、上書きします。")
@@ -551,7 +549,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "moto0.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto0.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto0" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto0.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto0" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "moto0.datファイルのリネームに失敗しましたので、上書きします。")
@@ -560,7 +558,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "moto1.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto1.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto1" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto1.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto1" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "moto1.datファイルのリネームに失敗しましたので、上書きします。")
@@ -569,7 +567,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "moto2.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto2.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto2" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "moto2.dat", outFolder & "\" & dicRFC("QUERY").ToString & "moto2" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "moto2.datファイルのリネームに失敗しましたので、上書きします。")
@@ -578,7 +576,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto0.datファイルのリネームに失敗しましたので、上書きします。")
@@ -587,7 +585,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto1.datファイルのリネームに失敗しましたので、上書きします。")
@@ -596,7 +594,7 @@ Module Z01B01
 
         Try
             If File.Exists(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2.dat") Then
-                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2" & Format(Now, "yymmddhhmmss") & ".dat")
+                File.Move(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2.dat", outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2" & Format(Now, "yyMMddHHmmss") & ".dat")
             End If
         Catch ex As Exception
             bulLogText.AppendLine(outFolder & "\" & dicRFC("QUERY").ToString & "_FLD_moto2.datファイルのリネームに失敗しましたので、上書きします。")
