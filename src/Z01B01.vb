@@ -83,7 +83,7 @@ Module Z01B01
                         ' TrimEnd on the value removes any trailing line break or spaces at the
                         ' end of the file. Names are matched case-sensitively and must have no
                         ' leading whitespace.
-                        dicRFC.Add(strArrayMaster(0).TrimEnd(), CType(strArrayMaster(1), String).TrimEnd())
+                        dicRFC.Add(strArrayMaster(0).TrimEnd(), strArrayMaster(1).TrimEnd())
                     Case Else
                         _message.Clear()
                         With _message
@@ -164,9 +164,9 @@ Module Z01B01
 
             rfcFunc.Invoke(destination)
 
-            ldataTABLE = DirectCast(rfcFunc.GetTable("LDATA"), IRfcTable)
+            ldataTABLE = rfcFunc.GetTable("LDATA")
 
-            listdescTABLE = DirectCast(rfcFunc.GetTable("LISTDESC"), IRfcTable)
+            listdescTABLE = rfcFunc.GetTable("LISTDESC")
 
             ' The regex steps in TextWrite strip the exact text that IRfcTable.ToString produces
             ' here. If that text changes, the length or count checks fail.
