@@ -215,7 +215,6 @@ Module Z01B01
         Dim outputText As String
         Dim regularExpression As String
         Dim myRegex As Regex
-        Dim regularPattem As String
 
         Dim myRegexHead As Regex
 
@@ -226,8 +225,6 @@ Module Z01B01
         ' below then handles the first value, which has no separator before it, giving
         ' "003\tABC\r\n002\tXY".
         Const regularPattem000 As String = "[;,](\d{3}):"
-        regularPattem = regularPattem000
-        regularExpression = "(?<url>" + regularPattem + "?)"
         regularExpression = regularPattem000
 
         myRegex = New Regex(regularExpression, RegexOptions.Singleline)
@@ -235,8 +232,6 @@ Module Z01B01
         outputText = myRegex.Replace(outputText, vbCrLf & "$1" & vbTab)
 
         Const regularPattem00 As String = "^(\d{3}):"
-        regularPattem = regularPattem00
-        regularExpression = "(?<url>" + regularPattem + "?)"
         regularExpression = regularPattem00
 
         myRegexHead = New Regex(regularExpression, RegexOptions.Singleline)
@@ -252,7 +247,6 @@ Module Z01B01
         Dim outputText As String
         Dim regularExpression As String
         Dim myRegex As Regex
-        Dim regularPattem As String
 
         outputText = inputText
 
@@ -260,8 +254,6 @@ Module Z01B01
         ' must keep the same order and count. The trailing "=" stops "FIELD FNAME" from matching
         ' the start of "FIELD FNAMENEW", and the same holds for FNUMB and FNUMBT.
         Const regularPattem000 As String = "(FIELD LID|FIELD FPOS|FIELD FCONT|FIELD FCURPOS|FIELD FGRAF|FIELD FTYP|FIELD FLEN|FIELD FDEC|FIELD FOLEN|FIELD FCUR|FIELD FADD|FIELD FDESC|FIELD FNAME|FIELD FCOL|FIELD FNAMENEW|FIELD FNAMEINT|FIELD FKEY|FIELD FGTYP|FIELD FNZERO|FIELD FSUM|FIELD FSONLY|FIELD FSORT|FIELD FSODS|FIELD FSUBT|FIELD FLPOS|FIELD FNUMB|FIELD FNUMBT|FIELD FNOSUM|FIELD FSONP)="
-        regularPattem = regularPattem000
-        regularExpression = "(?<url>" + regularPattem + "?)"
         regularExpression = regularPattem000
 
         myRegex = New Regex(regularExpression, RegexOptions.Singleline)
