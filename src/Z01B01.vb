@@ -16,7 +16,7 @@ Module Z01B01
     ''' </summary>
     Private txtLDATA, txtLISTDESC As String
 
-    Dim rfcParaPass As String 'RFCのパラメタ情報を定義したファイルへのフルパス
+    Dim rfcParaPath As String 'RFCのパラメタ情報を定義したファイルへのフルパス
     Dim outFolder As String '作成したファイルやログを出力するフォルダ
     Private bulLogText As New StringBuilder() 'ログファイルにかくテキストを追記していく
     Private bulHeadText As New StringBuilder() 'フィールド定義ファイルにかくテキストを追記していく
@@ -36,7 +36,7 @@ Module Z01B01
                 End With
                 Throw New InvalidOperationException(_message.ToString())
             End If
-            rfcParaPass = args(0) 'RFCのパラメタ情報を定義したファイルへのフルパス
+            rfcParaPath = args(0) 'RFCのパラメタ情報を定義したファイルへのフルパス
             outFolder = args(1) '作成したファイルやログを出力するフォルダ
             If System.IO.Directory.Exists(outFolder) = False Then
                 _message.Clear()
@@ -46,15 +46,15 @@ Module Z01B01
                 Throw New InvalidOperationException(_message.ToString())
             End If
 
-            If File.Exists(rfcParaPass) = False Then
+            If File.Exists(rfcParaPath) = False Then
                 _message.Clear()
                 With _message
-                    .Append(rfcParaPass & "が見つかりませんでした。")
+                    .Append(rfcParaPath & "が見つかりませんでした。")
                 End With
                 Throw New InvalidOperationException(_message.ToString())
             End If
 
-            Dim readFile As StreamReader = New StreamReader(rfcParaPass, Encoding.GetEncoding("UTF-8"))
+            Dim readFile As StreamReader = New StreamReader(rfcParaPath, Encoding.GetEncoding("UTF-8"))
             Dim strBuff As String = readFile.ReadToEnd() '読み込んだ中身を一気に取得
             readFile.Close() '閉じる
 
@@ -66,7 +66,7 @@ Module Z01B01
             If strArray1.Length <> 5 Then
                 _message.Clear()
                 With _message
-                    .Append(rfcParaPass & "の内容が想定外です。")
+                    .Append(rfcParaPath & "の内容が想定外です。")
                     .Append("<WORKSPACE>、<QUERY>、<USERGROUP>、<VARIANT>、<config>の情報が必要です。")
                 End With
                 Throw New InvalidOperationException(_message.ToString())
@@ -87,7 +87,7 @@ Module Z01B01
                     Case Else
                         _message.Clear()
                         With _message
-                            .Append(rfcParaPass & "の内容が想定外です。")
+                            .Append(rfcParaPath & "の内容が想定外です。")
                             .Append("<WORKSPACE>、<QUERY>、<USERGROUP>、<VARIANT>、<config>")
                             .Append("以外の情報が含まれています。")
                         End With
